@@ -1,0 +1,372 @@
+using System;
+using System.Reflection;
+using System.Runtime.CompilerServices;
+using System.Runtime.InteropServices;
+using System.Security;
+
+//-------------------------------------------------------------------------
+internal unsafe partial class Module
+{
+    //---------------------------------------------------------------------
+    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [SuppressUnmanagedCodeSecurity()]
+    public static extern unsafe void* @new(uint p0);
+    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [SuppressUnmanagedCodeSecurity()]
+    public static extern unsafe void delete(void* p0);
+    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [SuppressUnmanagedCodeSecurity()]
+    public static extern unsafe void* memmove(void* p0, void* p1, uint p2);
+    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [SuppressUnmanagedCodeSecurity()]
+    public static extern unsafe void ReleaseLockit(std._Lockit* p0);
+    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [SuppressUnmanagedCodeSecurity()]
+    [SpecialName()]
+    public static extern unsafe std._Lockit* AcquireLockit(std._Lockit* p0, int p1);
+    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [SuppressUnmanagedCodeSecurity()]
+    public static extern unsafe void ThrowLengthError(std._String_base* p0);
+    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [SuppressUnmanagedCodeSecurity()]
+    public static extern unsafe void __CxxUnregisterExceptionObject(void* p0, 
+                                                                    int p1);
+    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [SuppressUnmanagedCodeSecurity()]
+    public static extern unsafe void _CxxThrowException(void* p0, 
+                                                        _s__ThrowInfo* p1);
+    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [SuppressUnmanagedCodeSecurity()]
+    public static extern unsafe int __CxxRegisterExceptionObject(void* p0, 
+                                                                 void* p1);
+    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [SuppressUnmanagedCodeSecurity()]
+    public static extern int __CxxQueryExceptionSize();
+    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [SuppressUnmanagedCodeSecurity()]
+    public static extern unsafe int __CxxDetectRethrow(void* p0);
+    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [SuppressUnmanagedCodeSecurity()]
+    public static extern unsafe int __CxxExceptionFilter(void* p0, void* p1, 
+                                                         int p2, void* p3);
+    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [SuppressUnmanagedCodeSecurity()]
+    public static extern unsafe void ThrowRangeError(std._String_base* p0);
+    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [SuppressUnmanagedCodeSecurity()]
+    public static extern unsafe int RuntimeCall(void* p0, uint p1, void* p2);
+    //---------------------------------------------------------------------
+    public static unsafe MethodInfo GetMethod(IpmiCmdFormatter* t)
+    {
+        IntPtr handlePointer;
+        handlePointer = new IntPtr();
+        // The first 4 bytes of the formatter hold a GCHandle stored as a 32-bit integer. Pointer
+        // arithmetic here and below assumes 4-byte pointers.
+        handlePointer = new IntPtr(*(int*)t);
+        GCHandle handle;
+        handle = (GCHandle)handlePointer;
+        return (MethodInfo)handle.Target;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe Object GetTarget(IpmiCmdFormatter* t)
+    {
+        IntPtr handlePointer;
+        handlePointer = new IntPtr();
+        // The target handle sits 4 bytes in, right after the method handle.
+        handlePointer = new IntPtr(*(int*)((int)t + 4));
+        GCHandle handle;
+        handle = (GCHandle)handlePointer;
+        return handle.Target;
+    }
+    //---------------------------------------------------------------------
+    [return: MarshalAs(UnmanagedType.U1)]
+    public static unsafe bool IsFlagSet(IpmiCmdFormatter* t)
+    {
+        return *(byte*)((int)t + 8) != 0;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe int MsIpmiInitialize(sbyte* path)
+    {
+        // Initialization runs once. Later calls find caller already set and return 0 without
+        // building a second formatter or reading the path again.
+        if (caller != null)
+            return 0;
+        IpmiCmdFormatter* memory;
+        IpmiCmdFormatter* formatter;
+        // 12 bytes hold three slots: a 32-bit method handle at offset 0, a 32-bit target handle at
+        // offset 4 and a status byte at offset 8. GetMethod, GetTarget and IsFlagSet read these
+        // same offsets.
+        memory = (IpmiCmdFormatter*)@new(12);
+        bool constructed;
+        constructed = false;
+        try 
+        {
+            memory = memory == (IpmiCmdFormatter*)null ? (IpmiCmdFormatter*)null : 
+                                                         cb((IpmiCmdFormatter*)memory, 
+                                                            (sbyte*)path);
+            constructed = true;
+            formatter = memory;
+        }
+        finally
+        {
+            // If cb throws, constructed stays false and the raw block is returned with delete
+            // before the exception leaves, so a failed construction never reaches caller.
+            if (!constructed)
+                delete((void*)memory);
+        }
+        memory = formatter;
+        // caller is set before the status check, so a formatter whose status byte is zero is still
+        // kept, and later calls return 0.
+        caller = (IpmiCmdFormatter*)memory;
+        // A zero status byte reports failure as 1. Any nonzero byte reports success as 0.
+        return *(byte*)((int)memory + 8) == 0 ? 1 : 0;
+    }
+    //---------------------------------------------------------------------
+    [SpecialName()]
+    public static unsafe d* NewMethodRoot(d* t)
+    {
+        GCHandle handle;
+        GCHandle allocated;
+        handle = default(GCHandle);
+        // The handle starts with a null target and is filled in later through SetMethodRoot. Each
+        // root made here must be released once through DeleteMethodRoot, or the handle stays
+        // allocated.
+        allocated = GCHandle.Alloc(null);
+        handle = allocated;
+        IntPtr handlePointer;
+        handlePointer = (IntPtr)handle;
+        *(int*)t = (int)handlePointer.ToInt32();
+        return (d*)t;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe void DeleteMethodRoot(d* t)
+    {
+        IntPtr handlePointer;
+        handlePointer = new IntPtr();
+        handlePointer = new IntPtr(*(int*)t);
+        GCHandle handle;
+        handle = (GCHandle)handlePointer;
+        // The slot is zeroed after Free so the freed handle value is not left in it.
+        handle.Free();
+        *(int*)t = 0;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe d* SetMethodRoot(d* root, MethodInfo t)
+    {
+        IntPtr handlePointer;
+        handlePointer = new IntPtr();
+        handlePointer = new IntPtr(*(int*)root);
+        GCHandle handle;
+        handle = (GCHandle)handlePointer;
+        // Only the target is replaced, and the handle itself is reused, so no new allocation is
+        // needed per assignment.
+        handle.Target = t;
+        return root;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe MethodInfo GetMethodRoot(d* t)
+    {
+        IntPtr handlePointer;
+        handlePointer = new IntPtr();
+        handlePointer = new IntPtr(*(int*)t);
+        GCHandle handle;
+        handle = (GCHandle)handlePointer;
+        return (MethodInfo)handle.Target;
+    }
+    //---------------------------------------------------------------------
+    [SpecialName()]
+    public static unsafe e* NewObjectRoot(e* t)
+    {
+        GCHandle handle;
+        GCHandle allocated;
+        handle = default(GCHandle);
+        // Same pattern as NewMethodRoot, but for any object. Pair each call with DeleteObjectRoot.
+        allocated = GCHandle.Alloc(null);
+        handle = allocated;
+        IntPtr handlePointer;
+        handlePointer = (IntPtr)handle;
+        *(int*)t = (int)handlePointer.ToInt32();
+        return (e*)t;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe void DeleteObjectRoot(e* t)
+    {
+        IntPtr handlePointer;
+        handlePointer = new IntPtr();
+        handlePointer = new IntPtr(*(int*)t);
+        GCHandle handle;
+        handle = (GCHandle)handlePointer;
+        // The slot is zeroed after Free so the freed handle value is not left in it.
+        handle.Free();
+        *(int*)t = 0;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe e* SetObjectRoot(e* root, Object t)
+    {
+        IntPtr handlePointer;
+        handlePointer = new IntPtr();
+        handlePointer = new IntPtr(*(int*)root);
+        GCHandle handle;
+        handle = (GCHandle)handlePointer;
+        handle.Target = t;
+        return root;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe Object GetObjectRoot(e* t)
+    {
+        IntPtr handlePointer;
+        handlePointer = new IntPtr();
+        handlePointer = new IntPtr(*(int*)t);
+        GCHandle handle;
+        handle = (GCHandle)handlePointer;
+        return handle.Target;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe void AssignChar(sbyte* _Left, sbyte* _Right)
+    {
+        *(sbyte*)_Left = *(sbyte*)_Right;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe sbyte* MoveChars(sbyte* _First1, sbyte* _First2, 
+                                          uint _Count)
+    {
+        void* source;
+        void* second;
+        void* result;
+        source = default(void*);
+        second = _First2;
+        source = (void*)second;
+        // memmove is used so that overlapping source and destination ranges are copied correctly.
+        result = (void*)memmove((void*)_First1, (void*)source, _Count);
+        return (sbyte*)result;
+    }
+    //---------------------------------------------------------------------
+    [SpecialName()]
+    public static unsafe std.f* CopyAllocator(std.f* t, std.f* __unnamed000)
+    {
+        return (std.f*)t;
+    }
+    //---------------------------------------------------------------------
+    [SpecialName()]
+    public static unsafe std._Timevec* MoveTimevec(std._Timevec* t, 
+                                                   std._Timevec* _Right)
+    {
+        *(int*)t = *(int*)_Right;
+        *(int*)_Right = 0;
+        return (std._Timevec*)t;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe std._Timevec* AssignTimevec(std._Timevec* t, 
+                                                     std._Timevec* _Right)
+    {
+        *(int*)t = *(int*)_Right;
+        *(int*)_Right = 0;
+        return (std._Timevec*)t;
+    }
+    //---------------------------------------------------------------------
+    [SpecialName()]
+    public static unsafe std.locale* CopyLocale(std.locale* t, 
+                                                std.locale* _Right)
+    {
+        int facet;
+        int value;
+        value = *(int*)_Right;
+        facet = value;
+        *(int*)t = (int)facet;
+        cr((std.locale.facet*)facet);
+        return (std.locale*)t;
+    }
+    //---------------------------------------------------------------------
+    [SpecialName()]
+    public static unsafe std.g* CopyString(std.g* t, std.g* _Right)
+    {
+        *(int*)((int)t + 24) = 15;
+        *(int*)((int)t + 20) = 0;
+        *(sbyte*)((int)t + 4) = 0;
+        // A count of uint.MaxValue takes everything from position 0 to the end of _Right.
+        cv((std.g*)t, (std.g*)_Right, 0, uint.MaxValue);
+        return (std.g*)t;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe uint StringSize(std.g* t)
+    {
+        // The length is stored 20 bytes into the string object.
+        return (uint)*(int*)((int)t + 20);
+    }
+    //---------------------------------------------------------------------
+    public static unsafe sbyte* StringCStr(std.g* t)
+    {
+        uint capacity;
+        capacity = (uint)*(int*)((int)t + 24);
+        void* data;
+        // A capacity of 16 or more means the text is on the heap and offset 4 holds its pointer.
+        // Below that, up to 15 chars plus the terminator live inline at offset 4. For example,
+        // capacity 15 reads inline and capacity 31 follows the pointer.
+        if (capacity >= 16)
+        {
+            data = *(sbyte**)((int)t + 4);
+        }
+        else
+        {
+            data = (sbyte*)((int)t + 4);
+        }
+        return (sbyte*)data;
+    }
+    //---------------------------------------------------------------------
+    [SpecialName()]
+    public static unsafe std.v* ConstructStringValue(std.v* t, std.o* _Al)
+    {
+        return (std.v*)t;
+    }
+    //---------------------------------------------------------------------
+    [SpecialName()]
+    public static unsafe std.o* CopyCharAllocator(std.o* t, std.o* __unnamed000)
+    {
+        return (std.o*)t;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe sbyte* StringPtr(std.g* t)
+    {
+        uint capacity;
+        capacity = (uint)*(int*)((int)t + 24);
+        void* data;
+        // The same inline-versus-heap rule as StringCStr applies.
+        if (capacity >= 16)
+        {
+            data = *(sbyte**)((int)t + 4);
+        }
+        else
+        {
+            data = (sbyte*)((int)t + 4);
+        }
+        return (sbyte*)data;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe void Deallocate(std.o* t, sbyte* _Ptr, uint __unnamed001)
+    {
+        // The count is not needed, because delete frees the whole block.
+        delete((void*)_Ptr);
+    }
+    //---------------------------------------------------------------------
+    public static unsafe uint StringMaxSize(std.g* t)
+    {
+        // This is one less than uint.MaxValue (4294967295 - 1).
+        return 4294967294;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe sbyte* Allocate(std.o* t, uint _Count)
+    {
+        return (sbyte*)@new(_Count);
+    }
+    //---------------------------------------------------------------------
+    public static unsafe uint AllocatorMaxSize(std.o* t)
+    {
+        return uint.MaxValue;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe sbyte* AllocateBytes(uint _Count, sbyte* __unnamed001)
+    {
+        return (sbyte*)@new(_Count);
+    }
+}
+//-----------------------------------------------------------------------------

@@ -8,13 +8,13 @@ using System.Security;
 internal unsafe partial class Module
 {
     //---------------------------------------------------------------------
-    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [DllImport("libc", EntryPoint = "malloc")]
     [SuppressUnmanagedCodeSecurity()]
     public static extern unsafe void* @new(uint p0);
-    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [DllImport("libc", EntryPoint = "free")]
     [SuppressUnmanagedCodeSecurity()]
     public static extern unsafe void delete(void* p0);
-    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [DllImport("libc", EntryPoint = "memmove")]
     [SuppressUnmanagedCodeSecurity()]
     public static extern unsafe void* memmove(void* p0, void* p1, uint p2);
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
@@ -56,12 +56,14 @@ internal unsafe partial class Module
     [SuppressUnmanagedCodeSecurity()]
     public static extern unsafe int RuntimeCall(void* p0, uint p1, void* p2);
     //---------------------------------------------------------------------
+    // The formatter that MsIpmiInitialize builds once for the whole process.
+    public static unsafe IpmiCmdFormatter* caller;
+    //---------------------------------------------------------------------
     public static unsafe MethodInfo GetMethod(IpmiCmdFormatter* t)
     {
         IntPtr handlePointer;
         handlePointer = new IntPtr();
-        // The first 4 bytes of the formatter hold a GCHandle stored as a 32-bit integer. Pointer
-        // arithmetic here and below assumes 4-byte pointers.
+        // The first 4 bytes of the formatter hold a GCHandle stored as a 32-bit integer.
         handlePointer = new IntPtr(*(int*)t);
         GCHandle handle;
         handle = (GCHandle)handlePointer;
@@ -73,7 +75,7 @@ internal unsafe partial class Module
         IntPtr handlePointer;
         handlePointer = new IntPtr();
         // The target handle sits 4 bytes in, right after the method handle.
-        handlePointer = new IntPtr(*(int*)((int)t + 4));
+        handlePointer = new IntPtr(*(int*)((byte*)t + 4));
         GCHandle handle;
         handle = (GCHandle)handlePointer;
         return handle.Target;
@@ -82,7 +84,7 @@ internal unsafe partial class Module
     [return: MarshalAs(UnmanagedType.U1)]
     public static unsafe bool IsFlagSet(IpmiCmdFormatter* t)
     {
-        return *(byte*)((int)t + 8) != 0;
+        return *(byte*)((byte*)t + 8) != 0;
     }
     //---------------------------------------------------------------------
     public static unsafe int MsIpmiInitialize(sbyte* path)
@@ -119,7 +121,49 @@ internal unsafe partial class Module
         // kept, and later calls return 0.
         caller = (IpmiCmdFormatter*)memory;
         // A zero status byte reports failure as 1. Any nonzero byte reports success as 0.
-        return *(byte*)((int)memory + 8) == 0 ? 1 : 0;
+        return *(byte*)((byte*)memory + 8) == 0 ? 1 : 0;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe int MsIpmiExecute(byte netFn, byte lun, byte addr, 
+                                           byte command, int* size, byte* data)
+    {
+        // Without a formatter whose status byte is set, nothing is called.
+        if (caller == null || !IsFlagSet(caller))
+            return -1;
+        byte[] buffer;
+        // 256 bytes hold any IPMI response.
+        buffer = new byte[256];
+        Marshal.Copy((IntPtr)data, buffer, 0, *size);
+        object[] arguments;
+        arguments = new object[] { netFn, lun, addr, command, *size, buffer };
+        int code;
+        code = (int)GetMethod(caller).Invoke(GetTarget(caller), arguments);
+        *size = (int)arguments[4];
+        Marshal.Copy((byte[])arguments[5], 0, (IntPtr)data, *size);
+        return code;
+    }
+    //---------------------------------------------------------------------
+    [SpecialName()]
+    public static unsafe IpmiCmdFormatter* cb(IpmiCmdFormatter* t, sbyte* path)
+    {
+        // The assembly is loaded first, so a path that fails to load leaves no roots behind.
+        Assembly assembly;
+        assembly = Assembly.LoadFrom(new string(path));
+        NewMethodRoot((d*)t);
+        NewObjectRoot((e*)((byte*)t + 4));
+        *(byte*)((byte*)t + 8) = 0;
+        Type type;
+        type = assembly.GetType("IpmiCmdIssuer.Issuer");
+        MethodInfo method;
+        method = type == null ? null : type.GetMethod("Execute");
+        // An assembly without Issuer.Execute leaves the status byte zero.
+        if (method != null)
+        {
+            SetMethodRoot((d*)t, method);
+            SetObjectRoot((e*)((byte*)t + 4), Activator.CreateInstance(type));
+            *(byte*)((byte*)t + 8) = 1;
+        }
+        return (IpmiCmdFormatter*)t;
     }
     //---------------------------------------------------------------------
     [SpecialName()]
@@ -251,16 +295,16 @@ internal unsafe partial class Module
     public static unsafe std._Timevec* MoveTimevec(std._Timevec* t, 
                                                    std._Timevec* _Right)
     {
-        *(int*)t = *(int*)_Right;
-        *(int*)_Right = 0;
+        *(void**)t = *(void**)_Right;
+        *(void**)_Right = null;
         return (std._Timevec*)t;
     }
     //---------------------------------------------------------------------
     public static unsafe std._Timevec* AssignTimevec(std._Timevec* t, 
                                                      std._Timevec* _Right)
     {
-        *(int*)t = *(int*)_Right;
-        *(int*)_Right = 0;
+        *(void**)t = *(void**)_Right;
+        *(void**)_Right = null;
         return (std._Timevec*)t;
     }
     //---------------------------------------------------------------------
@@ -268,47 +312,79 @@ internal unsafe partial class Module
     public static unsafe std.locale* CopyLocale(std.locale* t, 
                                                 std.locale* _Right)
     {
-        int facet;
-        int value;
-        value = *(int*)_Right;
+        void* facet;
+        void* value;
+        value = *(void**)_Right;
         facet = value;
-        *(int*)t = (int)facet;
+        *(void**)t = facet;
         cr((std.locale.facet*)facet);
         return (std.locale*)t;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe void cr(std.locale.facet* t)
+    {
+        // The facet's reference count is its first 4 bytes.
+        *(int*)t += 1;
     }
     //---------------------------------------------------------------------
     [SpecialName()]
     public static unsafe std.g* CopyString(std.g* t, std.g* _Right)
     {
-        *(int*)((int)t + 24) = 15;
-        *(int*)((int)t + 20) = 0;
-        *(sbyte*)((int)t + 4) = 0;
+        *(int*)((byte*)t + 24) = 15;
+        *(int*)((byte*)t + 20) = 0;
+        *(sbyte*)((byte*)t + 4) = 0;
         // A count of uint.MaxValue takes everything from position 0 to the end of _Right.
         cv((std.g*)t, (std.g*)_Right, 0, uint.MaxValue);
+        return (std.g*)t;
+    }
+    //---------------------------------------------------------------------
+    public static unsafe std.g* cv(std.g* t, std.g* _Right, uint _Roff, 
+                                   uint _Count)
+    {
+        // The count is clipped to what _Right holds from _Roff on.
+        uint rest;
+        rest = StringSize(_Right) - _Roff;
+        if (_Count > rest)
+            _Count = rest;
+        sbyte* data;
+        // Up to 15 chars stay inline; more go to a block whose capacity is stored at offset 24.
+        if (_Count >= 16)
+        {
+            data = Allocate((std.o*)t, _Count + 1);
+            *(sbyte**)((byte*)t + 4) = data;
+            *(int*)((byte*)t + 24) = (int)_Count;
+        }
+        else
+        {
+            data = (sbyte*)((byte*)t + 4);
+        }
+        MoveChars(data, StringPtr(_Right) + _Roff, _Count);
+        *(int*)((byte*)t + 20) = (int)_Count;
+        *(data + _Count) = 0;
         return (std.g*)t;
     }
     //---------------------------------------------------------------------
     public static unsafe uint StringSize(std.g* t)
     {
         // The length is stored 20 bytes into the string object.
-        return (uint)*(int*)((int)t + 20);
+        return (uint)*(int*)((byte*)t + 20);
     }
     //---------------------------------------------------------------------
     public static unsafe sbyte* StringCStr(std.g* t)
     {
         uint capacity;
-        capacity = (uint)*(int*)((int)t + 24);
+        capacity = (uint)*(int*)((byte*)t + 24);
         void* data;
         // A capacity of 16 or more means the text is on the heap and offset 4 holds its pointer.
         // Below that, up to 15 chars plus the terminator live inline at offset 4. For example,
         // capacity 15 reads inline and capacity 31 follows the pointer.
         if (capacity >= 16)
         {
-            data = *(sbyte**)((int)t + 4);
+            data = *(sbyte**)((byte*)t + 4);
         }
         else
         {
-            data = (sbyte*)((int)t + 4);
+            data = (sbyte*)((byte*)t + 4);
         }
         return (sbyte*)data;
     }
@@ -328,16 +404,16 @@ internal unsafe partial class Module
     public static unsafe sbyte* StringPtr(std.g* t)
     {
         uint capacity;
-        capacity = (uint)*(int*)((int)t + 24);
+        capacity = (uint)*(int*)((byte*)t + 24);
         void* data;
         // The same inline-versus-heap rule as StringCStr applies.
         if (capacity >= 16)
         {
-            data = *(sbyte**)((int)t + 4);
+            data = *(sbyte**)((byte*)t + 4);
         }
         else
         {
-            data = (sbyte*)((int)t + 4);
+            data = (sbyte*)((byte*)t + 4);
         }
         return (sbyte*)data;
     }

@@ -12,6 +12,7 @@ Public Class Issuer
         For Each ipmiObj In Bridge.instancesof("microsoft_ipmi")
             ipmiInstance = ipmiObj
         Next
+        If ipmiInstance Is Nothing Then Throw New InvalidOperationException("No IPMI device was found.")
 
         inPara = Method.Methods_("RequestResponse").inParameters
         inPara.NetworkFunction = NetFn

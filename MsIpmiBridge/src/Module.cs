@@ -104,14 +104,14 @@ internal unsafe partial class Module
         try 
         {
             memory = memory == (IpmiCmdFormatter*)null ? (IpmiCmdFormatter*)null : 
-                                                         cb((IpmiCmdFormatter*)memory, 
-                                                            (sbyte*)path);
+                                                         NewFormatter(memory, 
+                                                                      (sbyte*)path);
             constructed = true;
             formatter = memory;
         }
         finally
         {
-            // If cb throws, constructed stays false and the raw block is returned with delete
+            // If NewFormatter throws, constructed stays false and the raw block is freed with delete
             // before the exception leaves, so a failed construction never reaches caller.
             if (!constructed)
                 delete((void*)memory);
@@ -144,7 +144,7 @@ internal unsafe partial class Module
     }
     //---------------------------------------------------------------------
     [SpecialName()]
-    public static unsafe IpmiCmdFormatter* cb(IpmiCmdFormatter* t, sbyte* path)
+    public static unsafe IpmiCmdFormatter* NewFormatter(IpmiCmdFormatter* t, sbyte* path)
     {
         // The assembly is loaded first, so a path that fails to load leaves no roots behind.
         Assembly assembly;
@@ -163,7 +163,7 @@ internal unsafe partial class Module
             SetObjectRoot((e*)((byte*)t + 4), Activator.CreateInstance(type));
             *(byte*)((byte*)t + 8) = 1;
         }
-        return (IpmiCmdFormatter*)t;
+        return t;
     }
     //---------------------------------------------------------------------
     [SpecialName()]
@@ -317,11 +317,11 @@ internal unsafe partial class Module
         value = *(void**)_Right;
         facet = value;
         *(void**)t = facet;
-        cr((std.locale.facet*)facet);
+        AddFacetReference((std.locale.facet*)facet);
         return (std.locale*)t;
     }
     //---------------------------------------------------------------------
-    public static unsafe void cr(std.locale.facet* t)
+    public static unsafe void AddFacetReference(std.locale.facet* t)
     {
         // The facet's reference count is its first 4 bytes.
         *(int*)t += 1;
@@ -334,12 +334,12 @@ internal unsafe partial class Module
         *(int*)((byte*)t + 20) = 0;
         *(sbyte*)((byte*)t + 4) = 0;
         // A count of uint.MaxValue takes everything from position 0 to the end of _Right.
-        cv((std.g*)t, (std.g*)_Right, 0, uint.MaxValue);
+        AssignString(t, _Right, 0, uint.MaxValue);
         return (std.g*)t;
     }
     //---------------------------------------------------------------------
-    public static unsafe std.g* cv(std.g* t, std.g* _Right, uint _Roff, 
-                                   uint _Count)
+    public static unsafe std.g* AssignString(std.g* t, std.g* _Right, uint _Roff, 
+                                             uint _Count)
     {
         // The count is clipped to what _Right holds from _Roff on.
         uint rest;
@@ -361,7 +361,7 @@ internal unsafe partial class Module
         MoveChars(data, StringPtr(_Right) + _Roff, _Count);
         *(int*)((byte*)t + 20) = (int)_Count;
         *(data + _Count) = 0;
-        return (std.g*)t;
+        return t;
     }
     //---------------------------------------------------------------------
     public static unsafe uint StringSize(std.g* t)

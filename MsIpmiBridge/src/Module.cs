@@ -149,8 +149,8 @@ internal unsafe partial class Module
         // The assembly is loaded first, so a path that fails to load leaves no roots behind.
         Assembly assembly;
         assembly = Assembly.LoadFrom(new string(path));
-        NewMethodRoot((d*)t);
-        NewObjectRoot((e*)((byte*)t + 4));
+        NewMethodRoot((MethodRoot*)t);
+        NewObjectRoot((ObjectRoot*)((byte*)t + 4));
         *(byte*)((byte*)t + 8) = 0;
         Type type;
         type = assembly.GetType("IpmiCmdIssuer.Issuer");
@@ -159,15 +159,15 @@ internal unsafe partial class Module
         // An assembly without Issuer.Execute leaves the status byte zero.
         if (method != null)
         {
-            SetMethodRoot((d*)t, method);
-            SetObjectRoot((e*)((byte*)t + 4), Activator.CreateInstance(type));
+            SetMethodRoot((MethodRoot*)t, method);
+            SetObjectRoot((ObjectRoot*)((byte*)t + 4), Activator.CreateInstance(type));
             *(byte*)((byte*)t + 8) = 1;
         }
         return t;
     }
     //---------------------------------------------------------------------
     [SpecialName()]
-    public static unsafe d* NewMethodRoot(d* t)
+    public static unsafe MethodRoot* NewMethodRoot(MethodRoot* t)
     {
         GCHandle handle;
         GCHandle allocated;
@@ -180,10 +180,10 @@ internal unsafe partial class Module
         IntPtr handlePointer;
         handlePointer = (IntPtr)handle;
         *(int*)t = (int)handlePointer.ToInt32();
-        return (d*)t;
+        return t;
     }
     //---------------------------------------------------------------------
-    public static unsafe void DeleteMethodRoot(d* t)
+    public static unsafe void DeleteMethodRoot(MethodRoot* t)
     {
         IntPtr handlePointer;
         handlePointer = new IntPtr();
@@ -195,7 +195,7 @@ internal unsafe partial class Module
         *(int*)t = 0;
     }
     //---------------------------------------------------------------------
-    public static unsafe d* SetMethodRoot(d* root, MethodInfo t)
+    public static unsafe MethodRoot* SetMethodRoot(MethodRoot* root, MethodInfo t)
     {
         IntPtr handlePointer;
         handlePointer = new IntPtr();
@@ -208,7 +208,7 @@ internal unsafe partial class Module
         return root;
     }
     //---------------------------------------------------------------------
-    public static unsafe MethodInfo GetMethodRoot(d* t)
+    public static unsafe MethodInfo GetMethodRoot(MethodRoot* t)
     {
         IntPtr handlePointer;
         handlePointer = new IntPtr();
@@ -219,7 +219,7 @@ internal unsafe partial class Module
     }
     //---------------------------------------------------------------------
     [SpecialName()]
-    public static unsafe e* NewObjectRoot(e* t)
+    public static unsafe ObjectRoot* NewObjectRoot(ObjectRoot* t)
     {
         GCHandle handle;
         GCHandle allocated;
@@ -230,10 +230,10 @@ internal unsafe partial class Module
         IntPtr handlePointer;
         handlePointer = (IntPtr)handle;
         *(int*)t = (int)handlePointer.ToInt32();
-        return (e*)t;
+        return t;
     }
     //---------------------------------------------------------------------
-    public static unsafe void DeleteObjectRoot(e* t)
+    public static unsafe void DeleteObjectRoot(ObjectRoot* t)
     {
         IntPtr handlePointer;
         handlePointer = new IntPtr();
@@ -245,7 +245,7 @@ internal unsafe partial class Module
         *(int*)t = 0;
     }
     //---------------------------------------------------------------------
-    public static unsafe e* SetObjectRoot(e* root, Object t)
+    public static unsafe ObjectRoot* SetObjectRoot(ObjectRoot* root, Object t)
     {
         IntPtr handlePointer;
         handlePointer = new IntPtr();
@@ -256,7 +256,7 @@ internal unsafe partial class Module
         return root;
     }
     //---------------------------------------------------------------------
-    public static unsafe Object GetObjectRoot(e* t)
+    public static unsafe Object GetObjectRoot(ObjectRoot* t)
     {
         IntPtr handlePointer;
         handlePointer = new IntPtr();

@@ -8,10 +8,10 @@ using System.Runtime.InteropServices;
 internal struct IpmiCmdFormatter { }
 // The 32-bit handle slot of a method root.
 [StructLayout(LayoutKind.Sequential, Size = 4)]
-internal struct d { }
+internal struct MethodRoot { }
 // The 32-bit handle slot of an object root.
 [StructLayout(LayoutKind.Sequential, Size = 4)]
-internal struct e { }
+internal struct ObjectRoot { }
 internal struct _s__ThrowInfo { }
 
 namespace std
